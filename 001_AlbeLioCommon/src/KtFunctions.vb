@@ -80,9 +80,10 @@ Public Class KtFunctions
         ' breaks would be doubled again.
         EscapeJs = EscapeJs.Replace("\", "\\")
         EscapeJs = EscapeJs.Replace("'", "\'")
-        ' CrLf is replaced before Cr so the pair becomes a single "\n".
+        ' CrLf is replaced before Cr and Lf so the pair becomes a single "\n".
         EscapeJs = EscapeJs.Replace(ControlChars.CrLf, "\n")
         EscapeJs = EscapeJs.Replace(ControlChars.Cr, "\n")
+        EscapeJs = EscapeJs.Replace(ControlChars.Lf, "\n")
         EscapeJs = EscapeJs.Replace(ControlChars.Tab, "\t")
     End Function
 
@@ -99,13 +100,13 @@ Public Class KtFunctions
         NormalizeAbsolutePath = path
         Try
             ' If GetFullPath throws, the input is kept as given and still receives a trailing
-            ' separator.
+            ' separator, the platform's own.
             NormalizeAbsolutePath = System.IO.Path.GetFullPath(path)
         Catch ex As Exception
         End Try
 
         If Not NormalizeAbsolutePath.EndsWith("/") And Not NormalizeAbsolutePath.EndsWith("\") Then
-            NormalizeAbsolutePath = NormalizeAbsolutePath & "\"
+            NormalizeAbsolutePath = NormalizeAbsolutePath & System.IO.Path.DirectorySeparatorChar
         End If
     End Function
 

@@ -31,13 +31,14 @@ namespace AlbeLio.WebControls
 				}
 
 				// Thumbnails are named "name_WIDTHxHEIGHT.ext", so for "photo.jpg" this matches
-				// "photo_120x90.jpg"; the name and extension are quoted so dots and other regex
-				// characters match literally.
-				string regex = KtFunctions.PregQuote(name) + "_\\d+x\\d+";
+				// "photo_120x90.jpg" but not "myphoto_120x90.jpg"; the name and extension are quoted
+				// so dots and other regex characters match literally.
+				string regex = "^" + KtFunctions.PregQuote(name) + "_\\d+x\\d+";
 				if(ext!="")
 				{
 					regex+="\\."+KtFunctions.PregQuote(ext);
 				}
+				regex+="$";
 				
 				KtFolder objFolder = new KtFolder();
 				Hashtable folderContents = objFolder.Read(path, false);

@@ -154,7 +154,7 @@ namespace AlbeLio.WebControls
 			Hashtable media = (Hashtable) properties[submode];
 			string uploadPath = KtFunctions.NormalizeAbsolutePath((string) media["UploadFolder"]);
 			string relPath = folderName.Substring(uploadPath.Length);
-			string[] crtParts = relPath.Split('\\');
+			string[] crtParts = relPath.Split('\\','/');
 			int rezCount = crtParts.Length - 1;
 
 			if (rezCount > 1)

@@ -33,9 +33,10 @@ Namespace [Lib]
         Public Function GetError() As String()
             ' Index 0 holds the user messages and index 1 the developer messages, each joined with
             ' HTML line breaks.
-            GetError = New String(1) {}
-            GetError(0) = String.Join("<br />", userErrorMessage)
-            GetError(1) = String.Join("<br />", develErrorMessage)
+            Dim messages() As String = New String(1) {}
+            messages(0) = String.Join("<br />", userErrorMessage)
+            messages(1) = String.Join("<br />", develErrorMessage)
+            Return messages
         End Function
 
         Public Sub SetError(ByVal errorCode As String, ByRef userErrorArgs() As String, ByRef develErrorArgs() As String)

@@ -4,7 +4,6 @@ namespace AlbeLio.WebControls.Modules
 	using System.Web;
 
 	using AlbeLio.Common;
-	using AlbeLio.Common.Debug;
 	using AlbeLio.Common.Lib;
 
 	/// <summary>
