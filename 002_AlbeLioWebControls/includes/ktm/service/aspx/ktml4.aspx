@@ -1,0 +1,1 @@
+<%@ Page Language="C#" %><% Response.Write(new AlbeLio.WebControls.KtmlServiceProvider(Context).Execute()); %>
