@@ -12,6 +12,13 @@ namespace AlbeLio.WebControls
 		private int _row = 1;
 		private string[] _buttons = new string[0];
 
+		/// <summary>
+		/// The collection editor creates new toolbars through this constructor.
+		/// </summary>
+		public Toolbar ()
+		{
+		}
+
 		public Toolbar (string name, int row, string[] buttons)
 		{
 			_name = name;
