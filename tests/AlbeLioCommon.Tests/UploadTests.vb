@@ -1,0 +1,72 @@
+Imports System.IO
+Imports AlbeLio.Common.Lib
+Imports Xunit
+
+Public Class UploadTests
+
+    Private Function NewUpload(ByVal folder As String, ByVal fileName As String, ByVal size As Integer) As KtFileUpload
+        Dim upload As New KtFileUpload
+        upload.SetContext(PostedFile(fileName, New Byte(size - 1) {}))
+        upload.SetFileInfo("Filedata")
+        upload.SetFolder(folder)
+        upload.SetRequired(True)
+        upload.SetAllowedExtensions(New String() {"jpg", "txt"})
+        upload.SetMaxSize(2)
+        Return upload
+    End Function
+
+    <Fact>
+    Public Sub UploadStoresThePostedFileWithRenaming()
+        Dim folder As String = Path.Combine(NewFolder(), "new")
+        Dim upload As KtFileUpload = NewUpload(folder, "C:\photos\Photo.JPG", 2048)
+        upload.SetAutoRename(True)
+
+        Dim first As String = upload.UploadFile("my#photo.jpg", "")
+        Dim second As String = upload.UploadFile("my#photo.jpg", "")
+
+        Assert.False(upload.HasError())
+        Assert.Equal("my_photo.jpg", first)
+        Assert.Equal("my_photo_1.jpg", second)
+        Assert.Equal(2048, New FileInfo(Path.Combine(folder, "my_photo_1.jpg")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub UploadChecksReportEveryFailingRule()
+        Dim folder As String = NewFolder()
+        Dim upload As KtFileUpload = NewUpload(folder, "a.exe", 3000)
+        upload.SetMinSize(3)
+
+        Dim stored As String = upload.UploadFile("a.exe", "")
+
+        Assert.Equal("", stored)
+        Assert.Equal("The file is smaller than 3 KB.<br />The file is larger than 2 KB.<br />The file type exe is not allowed.", upload.GetError()(1))
+        Assert.Empty(Directory.GetFiles(folder))
+    End Sub
+
+    <Fact>
+    Public Sub UploadRefusesATakenNameAndReplacesOnlyInsideTheFolder()
+        Dim folder As String = NewFolder()
+        Dim outside As String = Path.Combine(Path.GetDirectoryName(folder), Path.GetFileName(folder) & ".txt")
+        IO.File.WriteAllText(Path.Combine(folder, "a.txt"), "old")
+        IO.File.WriteAllText(Path.Combine(folder, "b.txt"), "old")
+        IO.File.WriteAllText(outside, "keep")
+        Dim taken As KtFileUpload = NewUpload(folder, "a.txt", 10)
+        Dim replacing As KtFileUpload = NewUpload(folder, "b.txt", 10)
+        Dim escaping As KtFileUpload = NewUpload(folder, "c.txt", 10)
+        Dim missing As New KtFileUpload
+        missing.SetContext(PostedFile("a.txt", New Byte(9) {}))
+        missing.SetFileInfo("other")
+        missing.SetRequired(True)
+
+        taken.UploadFile("a.txt", "")
+        replacing.UploadFile("b.txt", "B.TXT")
+        escaping.UploadFile("c.txt", "../" & Path.GetFileName(outside))
+        missing.UploadFile("a.txt", "")
+
+        Assert.Equal("The file a.txt already exists.", taken.GetError()(1))
+        Assert.Equal(10, New FileInfo(Path.Combine(folder, "b.txt")).Length)
+        Assert.True(IO.File.Exists(outside))
+        Assert.Equal("The request has no file field other.", missing.GetError()(1))
+    End Sub
+
+End Class
