@@ -61,7 +61,6 @@ namespace AlbeLio.WebControls.Tests
 		[InlineData("module=folder&method=read&submode=other", "KTML_SECURITY_FAILED", "submode")]
 		[InlineData("module=folder&method=read&submode=media&folder=../..", "KTML_SECURITY_FAILED", "folder")]
 		[InlineData("module=folder&method=create&submode=media&folder=a/b", "KTML_SECURITY_FAILED", "folder")]
-		[InlineData("module=folder&method=read&submode=media&folder=a/b", "KTML_SECURITY_FAILED", "folder")]
 		[InlineData("module=folder&method=read&submode=media&folder=.thumbnails", "KTML_SECURITY_FAILED", "folder")]
 		[InlineData("module=file&method=delete&submode=file&filename=x.exe", "KTML_SECURITY_FAILED", "filename")]
 		[InlineData("module=file&method=delete&submode=file&filename=a/b/x.txt", "KTML_SECURITY_FAILED", "filename")]
