@@ -3,10 +3,10 @@ Imports AlbeLio.Common.Lib
 Imports Xunit
 
 Public Class FileFolderTests
+    Inherits FolderTest
 
     <Fact>
     Public Sub FileReadsWritesCreatesDeletesRenamesAndCopies()
-        Dim folder As String = NewFolder()
         Dim text As String = Path.Combine(folder, "new/a.txt")
         Dim file As New KtFile
 
@@ -33,7 +33,6 @@ Public Class FileFolderTests
 
     <Fact>
     Public Sub FileFailuresAreRecordedAndStopLaterCalls()
-        Dim folder As String = NewFolder()
         IO.File.WriteAllText(Path.Combine(folder, "a.txt"), "a")
         Dim missing As New KtFile
         Dim taken As New KtFile
@@ -49,7 +48,6 @@ Public Class FileFolderTests
 
     <Fact>
     Public Sub FolderReadsCreatesRenamesAndDeletes()
-        Dim folder As String = NewFolder()
         Dim objFolder As New KtFolder
 
         objFolder.Create(Path.Combine(folder, "one/two"))
@@ -71,7 +69,6 @@ Public Class FileFolderTests
 
     <Fact>
     Public Sub GetErrorJoinsTheUserAndDeveloperMessages()
-        Dim folder As String = NewFolder()
         Dim blocked As String = Path.Combine(folder, "blocked")
         IO.File.WriteAllText(blocked, "")
         Dim objFolder As New KtFolder

@@ -4,27 +4,33 @@ Imports System.Web
 Imports AlbeLio.Common.Lib
 
 ''' <summary>
-''' Temporary folders, the shipped resource dictionaries and a request that posts one file.
+''' A test with its own temporary folder, which reads error messages from the web controls'
+''' resource dictionaries, as the service does.
+''' </summary>
+Public MustInherit Class FolderTest
+    Implements IDisposable
+
+    Protected ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "albelio-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not Directory.Exists(Path.Combine(root, "002_AlbeLioWebControls"))
+            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        End While
+        KtResources.SetPathToResources(Path.Combine(root, "002_AlbeLioWebControls/includes/resources/"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Folder, True)
+    End Sub
+
+End Class
+
+''' <summary>
+''' A request that posts one file.
 ''' </summary>
 Public Module Helpers
-
-    Public Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "albelio-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        UseResources()
-        Return folder
-    End Function
-
-    ''' <summary>
-    ''' Reads error messages from the web controls' resource dictionaries, as the service does.
-    ''' </summary>
-    Private Sub UseResources()
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(folder, "002_AlbeLioWebControls"))
-            folder = Path.GetDirectoryName(folder.TrimEnd("/"c))
-        End While
-        KtResources.SetPathToResources(Path.Combine(folder, "002_AlbeLioWebControls/includes/resources/"))
-    End Sub
 
     ''' <summary>
     ''' A context whose request posts content as the file fileName in the field "Filedata".

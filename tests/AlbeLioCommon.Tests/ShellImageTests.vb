@@ -3,10 +3,10 @@ Imports AlbeLio.Common.Lib
 Imports Xunit
 
 Public Class ShellImageTests
+    Inherits FolderTest
 
     <Fact>
     Public Sub ShellRunsTheFirstCommandThatStarts()
-        NewFolder()
         Dim shell As New KtShell
         Dim failing As New KtShell
         Dim complaining As New KtShell
@@ -31,7 +31,6 @@ Public Class ShellImageTests
     <InlineData("imagemagick", "jpg")>
     <InlineData("imagemagick", "png")>
     Public Sub ImageReadsSizesAndWritesThumbnails(ByVal library As String, ByVal extension As String)
-        Dim folder As String = NewFolder()
         Dim source As String = Path.Combine(folder, "pic." & extension)
         Dim thumbs As String = Path.Combine(folder, "thumbs/")
         Dim convert As Process = Process.Start("convert", "-size 300x200 xc:blue -define png:color-type=2 " & source)
@@ -54,7 +53,6 @@ Public Class ShellImageTests
     <InlineData("imagemagick", "")>
     <InlineData("imagemagick", "/no/such/folder")>
     Public Sub ImageRecordsFailuresInsteadOfThrowing(ByVal library As String, ByVal commandFolder As String)
-        Dim folder As String = NewFolder()
         Dim text As String = Path.Combine(folder, "text.jpg")
         IO.File.WriteAllText(text, "not an image")
         Dim image As New KtImage

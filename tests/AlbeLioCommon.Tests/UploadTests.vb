@@ -3,12 +3,13 @@ Imports AlbeLio.Common.Lib
 Imports Xunit
 
 Public Class UploadTests
+    Inherits FolderTest
 
-    Private Function NewUpload(ByVal folder As String, ByVal fileName As String, ByVal size As Integer) As KtFileUpload
+    Private Function NewUpload(ByVal target As String, ByVal fileName As String, ByVal size As Integer) As KtFileUpload
         Dim upload As New KtFileUpload
         upload.SetContext(PostedFile(fileName, New Byte(size - 1) {}))
         upload.SetFileInfo("Filedata")
-        upload.SetFolder(folder)
+        upload.SetFolder(target)
         upload.SetRequired(True)
         upload.SetAllowedExtensions(New String() {"jpg", "txt"})
         upload.SetMaxSize(2)
@@ -17,8 +18,8 @@ Public Class UploadTests
 
     <Fact>
     Public Sub UploadStoresThePostedFileWithRenaming()
-        Dim folder As String = Path.Combine(NewFolder(), "new")
-        Dim upload As KtFileUpload = NewUpload(folder, "C:\photos\Photo.JPG", 2048)
+        Dim target As String = Path.Combine(Folder, "new")
+        Dim upload As KtFileUpload = NewUpload(target, "C:\photos\Photo.JPG", 2048)
         upload.SetAutoRename(True)
 
         Dim first As String = upload.UploadFile("my#photo.jpg", "")
@@ -27,12 +28,11 @@ Public Class UploadTests
         Assert.False(upload.HasError())
         Assert.Equal("my_photo.jpg", first)
         Assert.Equal("my_photo_1.jpg", second)
-        Assert.Equal(2048, New FileInfo(Path.Combine(folder, "my_photo_1.jpg")).Length)
+        Assert.Equal(2048, New FileInfo(Path.Combine(target, "my_photo_1.jpg")).Length)
     End Sub
 
     <Fact>
     Public Sub UploadChecksReportEveryFailingRule()
-        Dim folder As String = NewFolder()
         Dim upload As KtFileUpload = NewUpload(folder, "a.exe", 3000)
         upload.SetMinSize(3)
 
@@ -45,14 +45,15 @@ Public Class UploadTests
 
     <Fact>
     Public Sub UploadRefusesATakenNameAndReplacesOnlyInsideTheFolder()
-        Dim folder As String = NewFolder()
-        Dim outside As String = Path.Combine(Path.GetDirectoryName(folder), Path.GetFileName(folder) & ".txt")
-        IO.File.WriteAllText(Path.Combine(folder, "a.txt"), "old")
-        IO.File.WriteAllText(Path.Combine(folder, "b.txt"), "old")
+        Dim target As String = Path.Combine(Folder, "up")
+        Dim outside As String = Path.Combine(Folder, "up.txt")
+        Directory.CreateDirectory(target)
+        IO.File.WriteAllText(Path.Combine(target, "a.txt"), "old")
+        IO.File.WriteAllText(Path.Combine(target, "b.txt"), "old")
         IO.File.WriteAllText(outside, "keep")
-        Dim taken As KtFileUpload = NewUpload(folder, "a.txt", 10)
-        Dim replacing As KtFileUpload = NewUpload(folder, "b.txt", 10)
-        Dim escaping As KtFileUpload = NewUpload(folder, "c.txt", 10)
+        Dim taken As KtFileUpload = NewUpload(target, "a.txt", 10)
+        Dim replacing As KtFileUpload = NewUpload(target, "b.txt", 10)
+        Dim escaping As KtFileUpload = NewUpload(target, "c.txt", 10)
         Dim missing As New KtFileUpload
         missing.SetContext(PostedFile("a.txt", New Byte(9) {}))
         missing.SetFileInfo("other")
@@ -64,7 +65,7 @@ Public Class UploadTests
         missing.UploadFile("a.txt", "")
 
         Assert.Equal("The file a.txt already exists.", taken.GetError()(1))
-        Assert.Equal(10, New FileInfo(Path.Combine(folder, "b.txt")).Length)
+        Assert.Equal(10, New FileInfo(Path.Combine(target, "b.txt")).Length)
         Assert.True(IO.File.Exists(outside))
         Assert.Equal("The request has no file field other.", missing.GetError()(1))
     End Sub
