@@ -45,7 +45,11 @@ namespace AlbeLio.WebControls.Modules
 				repo = Path.GetDirectoryName(repo.TrimEnd('/'));
 			}
 			Root = Path.Combine(Path.GetTempPath(), "albelio-site-" + Guid.NewGuid().ToString("N"));
-			CopyFolder(Path.Combine(repo, "example"), Root);
+			Directory.CreateDirectory(Root);
+			foreach (string page in new string[] {"Default.aspx", "web.config"})
+			{
+				File.Copy(Path.Combine(repo, "example", page), Path.Combine(Root, page));
+			}
 			CopyFolder(Path.Combine(repo, "002_AlbeLioWebControls/includes"), Path.Combine(Root, "includes"));
 			CopyFolder(Path.Combine(repo, "tests/AlbeLioWebControls.Tests/site"), Root);
 			Directory.CreateDirectory(Path.Combine(Root, "bin"));
@@ -119,7 +123,7 @@ namespace AlbeLio.WebControls.Modules
 			{
 				form.Add(new StringContent(fields[i + 1]), fields[i]);
 			}
-			return client.PostAsync(Service + query, form).Result.Content.ReadAsStringAsync().Result;
+			return Answer(query, form);
 		}
 
 		/// <summary>
@@ -129,7 +133,11 @@ namespace AlbeLio.WebControls.Modules
 		{
 			MultipartFormDataContent form = new MultipartFormDataContent();
 			form.Add(new ByteArrayContent(content), "Filedata", fileName);
-			string query = "?id=" + id + "&module=file&method=upload&submode=" + submode + "&folder=";
+			return Answer("?id=" + id + "&module=file&method=upload&submode=" + submode + "&folder=", form);
+		}
+
+		private string Answer(string query, HttpContent form)
+		{
 			return client.PostAsync(Service + query, form).Result.Content.ReadAsStringAsync().Result;
 		}
 
