@@ -120,10 +120,11 @@ Public Class KtFunctions
 
     Public Shared Function AddSuffixToPath(ByVal path As String) As String
         AddSuffixToPath = path
-        ' An empty path stays empty, so no bare "\" is produced.
+        ' An empty path stays empty, so no bare separator is produced. The separator added is the
+        ' platform's own.
         If AddSuffixToPath <> "" Then
             If Not AddSuffixToPath.EndsWith("/") And Not AddSuffixToPath.EndsWith("\") Then
-                AddSuffixToPath = AddSuffixToPath & "\"
+                AddSuffixToPath = AddSuffixToPath & System.IO.Path.DirectorySeparatorChar
             End If
         End If
     End Function

@@ -65,7 +65,7 @@ Public Class FunctionsTests
         Assert.Equal(folder & "/", KtFunctions.NormalizeAbsolutePath(folder & "/"))
         Assert.Equal(Path.Combine(folder, "c.txt"), KtFunctions.NormalizeAbsoluteFilePath(Path.Combine(folder, "b/../c.txt")))
         Assert.Equal("", KtFunctions.AddSuffixToPath(""))
-        Assert.Equal("a\", KtFunctions.AddSuffixToPath("a"))
+        Assert.Equal("a" & Path.DirectorySeparatorChar, KtFunctions.AddSuffixToPath("a"))
         Assert.Equal("a/", KtFunctions.AddSuffixToPath("a/", "\"))
         Assert.Equal("a/", KtFunctions.AddSuffixToPath("a", "/"))
     End Sub

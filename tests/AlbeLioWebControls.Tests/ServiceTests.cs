@@ -109,6 +109,8 @@ namespace AlbeLio.WebControls.Tests
 			Assert.Contains("'size': '5'", documents);
 			Assert.Equal("'docs/'", Call("module=folder&method=delete&submode=media&folder=docs"));
 			Assert.False(Directory.Exists(Path.Combine(Upload("media"), "docs")));
+			Assert.Contains("'code': 'KTML_ARGUMENT_INVALID'", Call("module=folder&method=delete&submode=file&folder="));
+			Assert.True(File.Exists(Path.Combine(Upload("files"), "readme.txt")));
 		}
 
 		[Fact]
