@@ -28,8 +28,10 @@ Public Class ShellImageTests
     <Theory>
     <InlineData(".net", "jpg")>
     <InlineData(".net", "png")>
+    <InlineData(".net", "gif")>
     <InlineData("imagemagick", "jpg")>
     <InlineData("imagemagick", "png")>
+    <InlineData("imagemagick", "gif")>
     Public Sub ImageReadsSizesAndWritesThumbnails(ByVal library As String, ByVal extension As String)
         Dim source As String = Path.Combine(folder, "pic." & extension)
         Dim thumbs As String = Path.Combine(folder, "thumbs/")

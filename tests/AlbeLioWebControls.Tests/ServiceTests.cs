@@ -142,25 +142,26 @@ namespace AlbeLio.WebControls.Tests
 		}
 
 		[Theory]
-		[InlineData("Default.aspx", "standalone", "media")]
-		[InlineData("extra.aspx", "magick", "magick")]
-		public void ImageModuleMakesPreviewsAndReadsInfo(string page, string editor, string folder)
+		[InlineData("Default.aspx", "standalone", "media", "png")]
+		[InlineData("Default.aspx", "standalone", "media", "gif")]
+		[InlineData("extra.aspx", "magick", "magick", "png")]
+		public void ImageModuleMakesPreviewsAndReadsInfo(string page, string editor, string folder, string extension)
 		{
 			string editorId = site.EditorId(site.Get(page), editor);
-			string image = Path.Combine(Upload(folder), "q.png");
-			string thumbnail = Path.Combine(Upload(folder), ".thumbnails/q_100x100.png");
-			Picture(image, 300, 200, ImageFormat.Png);
-			string[] preview = {"id", editorId, "module", "image", "method", "createpreview", "folder", "", "rel_filename", "q.png", "size", "small"};
+			string image = Path.Combine(Upload(folder), "q." + extension);
+			string thumbnail = Path.Combine(Upload(folder), ".thumbnails/q_100x100." + extension);
+			Picture(image, 300, 200, extension == "gif" ? ImageFormat.Gif : ImageFormat.Png);
+			string[] preview = {"id", editorId, "module", "image", "method", "createpreview", "folder", "", "rel_filename", "q." + extension, "size", "small"};
 
 			string answer = site.Post("", preview);
 			DateTime made = File.GetLastWriteTimeUtc(thumbnail);
 			string again = site.Post("", preview);
-			string info = site.Post("", "id", editorId, "module", "image", "method", "getfileinfo", "folder", "", "rel_filename", "q.png");
+			string info = site.Post("", "id", editorId, "module", "image", "method", "getfileinfo", "folder", "", "rel_filename", "q." + extension);
 
-			Assert.Contains("'thumbnail': '.thumbnails/q_100x100.png'", answer);
+			Assert.Contains("'thumbnail': '.thumbnails/q_100x100." + extension + "'", answer);
 			Assert.Contains("'width': '300'", answer);
 			Assert.Equal(new Size(100, 67), SizeOf(thumbnail));
-			Assert.Contains("'thumbnail': '.thumbnails/q_100x100.png'", again);
+			Assert.Contains("'thumbnail': '.thumbnails/q_100x100." + extension + "'", again);
 			Assert.Equal(made, File.GetLastWriteTimeUtc(thumbnail));
 			Assert.Contains("'width': '300'", info);
 			Assert.Contains("'height': '200'", info);

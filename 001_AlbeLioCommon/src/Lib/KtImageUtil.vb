@@ -203,7 +203,12 @@ Namespace [Lib]
 				resHeight = 1
 			End If
 			'	windows.forms - no way to resize jpg-s without colormap distortions						
-			Dim resized As Bitmap = New Bitmap(resWidth, resHeight, src.PixelFormat)
+			' GDI+ can't draw on an indexed bitmap (GIF, palette PNG), so those are drawn in 32bpp ARGB.
+			Dim pixels As PixelFormat = src.PixelFormat
+			If (pixels And PixelFormat.Indexed) = PixelFormat.Indexed Then
+				pixels = PixelFormat.Format32bppArgb
+			End If
+			Dim resized As Bitmap = New Bitmap(resWidth, resHeight, pixels)
 			Dim g As Graphics = Graphics.FromImage(resized)
 			g.CompositingQuality = CompositingQuality.HighQuality
 			g.PixelOffsetMode = PixelOffsetMode.HighQuality
