@@ -76,9 +76,18 @@ Public Class FileFolderTests
         objFolder.Create(blocked)
         objFolder.Create(blocked)
         Dim read As Hashtable = objFolder.Read(Path.Combine(folder, "none"), False)
+        Dim dictionary As String = Path.GetFileName(folder)
+        IO.File.WriteAllText(Resources & dictionary & ".res.xml", "<resources><res id=""EMPTY""></res><res id=""FULL"">full</res></resources>")
+        Dim full As String
+        Try
+            full = KtResources.GetResource("FULL", dictionary)
+        Finally
+            IO.File.Delete(Resources & dictionary & ".res.xml")
+        End Try
 
         Assert.True(objFolder.HasError())
         Assert.Null(read)
+        Assert.Equal("full", full)
         Assert.Equal("A file with the folder's name already exists.<br />A file with the folder's name already exists.<br />The folder does not exist.", objFolder.GetError()(0))
         Assert.Equal("A file stands where the folder " & blocked & " should be.<br />A file stands where the folder " & blocked & " should be.<br />The folder " & Path.Combine(folder, "none") & " does not exist.", objFolder.GetError()(1))
         objFolder.ClearError()

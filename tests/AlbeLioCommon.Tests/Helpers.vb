@@ -11,6 +11,7 @@ Public MustInherit Class FolderTest
     Implements IDisposable
 
     Protected ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "albelio-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly Resources As String
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
@@ -18,7 +19,8 @@ Public MustInherit Class FolderTest
         While Not Directory.Exists(Path.Combine(root, "002_AlbeLioWebControls"))
             root = Path.GetDirectoryName(root.TrimEnd("/"c))
         End While
-        KtResources.SetPathToResources(Path.Combine(root, "002_AlbeLioWebControls/includes/resources/"))
+        Resources = Path.Combine(root, "002_AlbeLioWebControls/includes/resources/")
+        KtResources.SetPathToResources(Resources)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

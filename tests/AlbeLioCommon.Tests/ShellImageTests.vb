@@ -14,9 +14,11 @@ Public Class ShellImageTests
         Dim output As String = shell.Execute(New String() {"/no/such/program", "echo"}, New String() {"hello", "world"})
         Dim empty As String = failing.Execute(New String() {"/no/such/program"}, New String() {"x"})
         complaining.Execute(New String() {"ls"}, New String() {"/no/such/folder"})
+        Dim large As String = New KtShell().Execute(New String() {"seq"}, New String() {"1", "100000"})
 
         Assert.Equal("hello world" & vbLf, output)
         Assert.Equal("echo", shell.GetExecutedCommand())
+        Assert.EndsWith(vbLf & "99999" & vbLf & "100000" & vbLf, large)
         Assert.False(shell.HasError())
         Assert.Equal("", empty)
         Assert.Equal("No command could be run.", failing.GetError()(0))

@@ -24,8 +24,13 @@ Public Class UploadTests
 
         Dim first As String = upload.UploadFile("my#photo.jpg", "")
         Dim second As String = upload.UploadFile("my#photo.jpg", "")
+        upload.SetRequired(False)
+        upload.SetContext(PostedFile("empty.jpg", New Byte() {}))
+        Dim none As String = upload.UploadFile("none.jpg", "")
 
         Assert.False(upload.HasError())
+        Assert.Equal("", none)
+        Assert.False(IO.File.Exists(Path.Combine(target, "none.jpg")))
         Assert.Equal("my_photo.jpg", first)
         Assert.Equal("my_photo_1.jpg", second)
         Assert.Equal(2048, New FileInfo(Path.Combine(target, "my_photo_1.jpg")).Length)

@@ -52,13 +52,13 @@ Namespace [Lib]
                 If inoutEncoding = "" Then
                     ' Without an encoding, StreamReader assumes UTF-8 and honours a byte order
                     ' mark if one is present.
-                    Dim sr As New StreamReader(path)
-                    Read = sr.ReadToEnd()
-                    sr.Close()
+                    Using sr As New StreamReader(path)
+                        Read = sr.ReadToEnd()
+                    End Using
                 Else
-                    Dim sr As New StreamReader(path, Encoding.GetEncoding(inoutEncoding))
-                    Read = sr.ReadToEnd()
-                    sr.Close()
+                    Using sr As New StreamReader(path, Encoding.GetEncoding(inoutEncoding))
+                        Read = sr.ReadToEnd()
+                    End Using
                 End If
                 Return Read
             Catch e As Exception
@@ -93,8 +93,9 @@ Namespace [Lib]
                         Else
                             sr = New StreamReader(path, Encoding.GetEncoding(inoutEncoding))
                         End If
-                        newContent = sr.ReadToEnd() & content
-                        sr.Close()
+                        Using sr
+                            newContent = sr.ReadToEnd() & content
+                        End Using
                     Catch e As Exception
                     End Try
                 Case "prepend"
@@ -105,8 +106,9 @@ Namespace [Lib]
                         Else
                             sr = New StreamReader(path, Encoding.GetEncoding(inoutEncoding))
                         End If
-                        newContent = content & sr.ReadToEnd()
-                        sr.Close()
+                        Using sr
+                            newContent = content & sr.ReadToEnd()
+                        End Using
                     Catch e As Exception
                     End Try
             End Select
@@ -120,8 +122,9 @@ Namespace [Lib]
                 Else
                     sw = New StreamWriter(path, False, Encoding.GetEncoding(inoutEncoding))
                 End If
-                sw.Write(newContent)
-                sw.Close()
+                Using sw
+                    sw.Write(newContent)
+                End Using
             Catch e As Exception
                 SetError("ASP_FILE_WRITE_ERROR", Nothing, New String() {path})
             End Try

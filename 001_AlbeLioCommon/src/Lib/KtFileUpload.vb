@@ -132,27 +132,18 @@ Namespace [Lib]
                 newFileName = KtFunctions.ReplaceSpecialChars(newFileName, "file")
 
                 If File.Exists(destFolderPath & newFileName) Then
-                    ' Reusing the name of the file being replaced is not a clash. That file is
-                    ' deleted and rewritten below.
+                    ' Reusing the name of the file being replaced is not a clash. The save below
+                    ' writes over that file.
                     If newFileName.ToLower() <> oldFileName.ToLower() Then
                         If Not autoRename Then
                             SetError("UPLOAD_FILE_EXISTS", Nothing, New String() {newFileName})
                             Return ""
                         End If
                         newFileName = GetUniqueName(newFileName)
+                        If HasError() Then
+                            Return ""
+                        End If
                     End If
-                End If
-                ' oldFileName is taken relative to the destination folder, and it is deleted only
-                ' when it resolves inside that folder. Delete failures are ignored so the save
-                ' still runs.
-                If oldFileName <> "" AndAlso IsInsideDestFolder(oldFileName) Then
-                    Try
-                        ' The old file is removed before the save, so a failing save leaves
-                        ' neither file in place.
-                        File.Delete(destFolderPath + oldFileName)
-                    Catch e As Exception
-                        ' do nothing
-                    End Try
                 End If
                 Try
                     filePosted.SaveAs(destFolderPath & newFileName)
@@ -160,6 +151,17 @@ Namespace [Lib]
                     SetError("NET_UPLOAD_SAVE_ERROR", Nothing, New String() {destFolderPath, e.Message})
                     Return ""
                 End Try
+                ' oldFileName is taken relative to the destination folder, and it is deleted only
+                ' when it resolves inside that folder. Delete failures are ignored.
+                If oldFileName <> "" AndAlso newFileName.ToLower() <> oldFileName.ToLower() AndAlso IsInsideDestFolder(oldFileName) Then
+                    Try
+                        ' The old file is removed after the save, so a failing save leaves it in
+                        ' place. Under the same name the save has already replaced it.
+                        File.Delete(destFolderPath + oldFileName)
+                    Catch e As Exception
+                        ' do nothing
+                    End Try
+                End If
                 Return newFileName
             End If
 
@@ -265,6 +267,8 @@ Namespace [Lib]
         End Sub
 
         Private Sub CheckUpload()
+            ' Cleared first, so a file posted to an earlier call on this object is not used again.
+            fileExists = False
             If context Is Nothing Then
                 ' the context is invalid, so do NOT check the uploaded file.
                 ' an error was already triggered by another function

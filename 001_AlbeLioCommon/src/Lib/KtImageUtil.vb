@@ -115,6 +115,7 @@ Namespace [Lib]
 			g.SmoothingMode = SmoothingMode.AntiAlias
 			g.InterpolationMode = InterpolationMode.HighQualityBicubic
 			g.DrawImage(src, New Rectangle(0, 0, resWidth, resHeight))
+			g.Dispose()
 			' RawFormat has to be read before src is disposed.
 			Dim fmt As ImageFormat = src.RawFormat
 			src.Dispose()
@@ -215,6 +216,7 @@ Namespace [Lib]
 			g.SmoothingMode = SmoothingMode.AntiAlias
 			g.InterpolationMode = InterpolationMode.HighQualityBicubic
 			g.DrawImage(src, New Rectangle(0, 0, resWidth, resHeight))
+			g.Dispose()
 			Dim fmt As ImageFormat = src.RawFormat
 			src.Dispose()
 			Try
@@ -256,6 +258,7 @@ Namespace [Lib]
 			g.SmoothingMode = SmoothingMode.AntiAlias
 			g.InterpolationMode = InterpolationMode.HighQualityBicubic
 			g.DrawImage(bmp, rec, cropRect.X, cropRect.Y, cropRect.Width, cropRect.Height, GraphicsUnit.Pixel)
+			g.Dispose()
 			bmp.Dispose()
 			Try
 				If fmt.Equals(ImageFormat.Jpeg) Then
@@ -307,7 +310,9 @@ Namespace [Lib]
 		Public Shared Sub Rotate(ByVal source As String, ByVal destination As String, ByVal degree As Integer)
 			Dim src As System.Drawing.Image = Nothing
 			Try
-				src = System.Drawing.Image.FromFile(source, True)
+				' Read from a copy in memory, so the file is released and destination may be the
+				' source path.
+				src = System.Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(source)), True)
 			Catch ex As Exception
 				t("ErrorLoadingImage")
 			End Try
@@ -347,7 +352,9 @@ Namespace [Lib]
 		Public Shared Sub Flip(ByVal source As String, ByVal destination As String, ByVal direction As String)
 			Dim src As System.Drawing.Image = Nothing
 			Try
-				src = System.Drawing.Image.FromFile(source, True)
+				' Read from a copy in memory, so the file is released and destination may be the
+				' source path.
+				src = System.Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(source)), True)
 			Catch ex As Exception
 				t("ErrorLoadingImage")
 			End Try

@@ -49,7 +49,8 @@ Namespace [Lib]
 					Dim xmlResources As New Hashtable
 					For Each resXmlNode As XmlElement In doc.SelectNodes("//res")
 						Dim id As String = resXmlNode.GetAttribute("id")
-						Dim value As String = resXmlNode.FirstChild.Value()
+						' An empty element has no child and gives "".
+						Dim value As String = If(resXmlNode.FirstChild Is Nothing, "", resXmlNode.FirstChild.Value())
 						' When ids are duplicated, the first one in the file wins.
 						If Not xmlResources.ContainsKey(id) Then
 							xmlResources.Add(id, value)

@@ -57,6 +57,10 @@ Namespace [Lib]
 					canExecute = False
 				End Try
 				If canExecute Then
+					' Both streams are read while the command runs, so output larger than the pipe
+					' buffer does not block it.
+					Dim outRead As System.Threading.Tasks.Task(Of String) = objProcess.StandardOutput.ReadToEndAsync()
+					Dim errRead As System.Threading.Tasks.Task(Of String) = objProcess.StandardError.ReadToEndAsync()
 					Dim exited As Boolean = objProcess.WaitForExit(TimeOut * 1000)
 					If Not exited Then
 						objProcess.Kill()
@@ -70,12 +74,13 @@ Namespace [Lib]
 						' stops the no-command error, so empty output on both streams returns ""
 						' with no error set.
 						noError = False
-						Dim returnCode As String = objProcess.StandardOutput.ReadToEnd()
+						Dim returnCode As String = outRead.Result
 						If returnCode <> "" Then
 							executedCommand = commands(i).Trim()
+							objProcess.Close()
 							Return returnCode
 						Else
-							Dim errorCode As String = objProcess.StandardError.ReadToEnd()
+							Dim errorCode As String = errRead.Result
 							If errorCode <> "" Then
 								errd = KtResources.GetResource("ASP_SHELL_EXEC_ERROR", "Shell")
 								Dim errArgs(1) As String
