@@ -135,7 +135,9 @@ namespace AlbeLio.WebControls
 					if(dims_arr.Length==3 && dims_arr[0]!="-1" && dims_arr[1]!="-1")
 					{
 						DateTime source_date;
-						source_date=Convert.ToDateTime(dims_arr[2]);
+						// An unreadable date gives DateTime.MinValue, which never matches, so the
+						// cache is rebuilt.
+						DateTime.TryParse(dims_arr[2], out source_date);
 						// Dates are compared through ToString rather than as DateTime values, so
 						// sub-second differences in the last write time are ignored and a match
 						// depends on the current culture's date format.
@@ -268,7 +270,10 @@ namespace AlbeLio.WebControls
 						result.Add("size", ifo.Length.ToString());
 						
 						DateTime source_date;
-						source_date=Convert.ToDateTime(dims_arr[2]);
+						if(!DateTime.TryParse(dims_arr[2], out source_date))
+						{
+							return GetImageInfo(context, configFile, folder, orig_filename, null);
+						}
 						if(orig_date.ToString()==source_date.ToString())
 						{
 							result["width"]=dims_arr[0].ToString();
@@ -726,7 +731,7 @@ namespace AlbeLio.WebControls
 	
 		public static void CheckFolder(string foldername)
 		{
-			if(!File.Exists(foldername))
+			if(!Directory.Exists(foldername))
 			{
 				KtFolder objFolder= new KtFolder();
 				objFolder.Create(foldername);

@@ -117,13 +117,12 @@ namespace AlbeLio.WebControls
 									string curMethods = (string) customPlugin["methods"];
 									if(curMethods != null)
 									{
-										// Split entries are not trimmed, so "a, b" yields "a" and
-										// " b", and " b" never matches a request for "b".
+										// Split entries are trimmed, so "a, b" yields "a" and "b".
 										string[] m = curMethods.Split(',');
 										ArrayList methoodz = new ArrayList();
 										for(int k = 0; k < m.Length; k++)
 										{
-											methoodz.Add(m[k]);
+											methoodz.Add(m[k].Trim());
 										}
 										methods[name] = methoodz;
 									}
@@ -404,8 +403,14 @@ namespace AlbeLio.WebControls
 			{
 				dbFolder = context.Request.QueryString["folder"].Trim();
 			}
-			// When no submode was set, properties[""] is null and this dereference throws, so a
-			// folder argument requires a module that sets a submode.
+			// A folder argument requires a module that sets a submode, whose settings hold the
+			// upload folder.
+			if (dbFolder != null && submode == "")
+			{
+				KtmlError e =  new KtmlError("KTML_SECURITY_FAILED", new string[]{"submode"});
+				SetError (e);
+				return e;
+			}
 			if (dbFolder != null)
 			{
 				Hashtable media = (Hashtable) properties[submode];
@@ -517,8 +522,9 @@ namespace AlbeLio.WebControls
 			{
 				Hashtable media = (Hashtable) properties[submode];
 				string uploadPath = (string) media["UploadFolder"];
-				// Reads Form["folder"] directly, so rel_filename without a folder field throws.
-				string folder = context.Request.Form["folder"].Trim();
+				// The folder read above, from the form or the query string; without one the names
+				// are checked under the upload root.
+				string folder = dbFolder;
 
 				folder = KtFunctions.NormalizeAbsolutePath(uploadPath + folder);
 			

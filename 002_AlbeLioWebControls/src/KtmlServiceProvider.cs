@@ -132,8 +132,8 @@ namespace AlbeLio.WebControls
 
 				if (content2 != null)
 				{
-					// Only angle brackets are escaped, which keeps the payload from closing the
-					// textarea.
+					// Ampersands and angle brackets are escaped, so the textarea holds the payload
+					// unchanged and it cannot close the textarea.
 					content2 = EscapeValue(content2);
 				}
 
@@ -326,6 +326,7 @@ namespace AlbeLio.WebControls
 		private string EscapeValue(string val)
 		{
 			string res = val;
+			res = res.Replace("&","&amp;");
 			res = res.Replace("<","&lt;");
 			res = res.Replace(">","&gt;");
 			

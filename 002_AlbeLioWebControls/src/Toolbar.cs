@@ -3,8 +3,8 @@ namespace AlbeLio.WebControls
 	using System.ComponentModel;
 
 	/// <summary>
-	/// One toolbar row of a named toolbar. Buttons is never null after construction, although the
-	/// setter accepts null.
+	/// One toolbar row of a named toolbar. Buttons is never null: a null given to the constructor
+	/// or the setter becomes an empty list.
 	/// </summary>
 	public class Toolbar 
 	{
@@ -81,7 +81,7 @@ namespace AlbeLio.WebControls
 			}
 			set
 			{
-				_buttons = value;
+				_buttons = value == null ? new string[0] : value;
 			}
 		}
 	}

@@ -59,6 +59,7 @@ namespace AlbeLio.WebControls.Tests
 		public void DesignerHelpersListConvertAndEdit()
 		{
 			Panel parent = new Panel();
+			parent.Controls.Add(new TextBox());
 			parent.Controls.Add(new TextBox {ID = "title"});
 			parent.Controls.Add(new Label {ID = "label"});
 			parent.Controls.Add(new HiddenField {ID = "hidden"});

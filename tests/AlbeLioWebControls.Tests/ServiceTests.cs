@@ -183,23 +183,27 @@ namespace AlbeLio.WebControls.Tests
 			string cached = site.Post("", info);
 			File.SetLastWriteTime(image, DateTime.Now.AddHours(-1));
 			string measured = site.Post("", info);
+			File.WriteAllText(meta, "ax9x" + File.ReadAllText(meta).Split('x')[2]);
+			string damagedSize = site.Post("", info);
+			File.WriteAllText(meta, "7x9xdamaged");
+			string damagedDate = Call("module=folder&method=read&submode=media&folder=&what=files&filter=images&encoding=utf-8");
 
 			Assert.Contains("'width': '7'", cached);
 			Assert.Contains("'width': '40'", measured);
 			Assert.Contains("'height': '30'", measured);
+			Assert.Contains("'width': '40'", damagedSize);
+			Assert.Contains("'width': '40'", damagedDate);
 		}
 
 		[Fact]
 		public void ModuleExceptionAnswersAsOneScriptString()
 		{
-			Picture(Path.Combine(Upload("media"), "broken.png"), 4, 4, ImageFormat.Png);
-			Directory.CreateDirectory(Path.Combine(Upload("media"), ".thumbnails"));
-			File.WriteAllText(Path.Combine(Upload("media"), ".thumbnails/broken.png.meta"), "axbxc");
+			string custom = site.EditorId(site.Get("extra.aspx"), "custom");
 
-			string answer = Call("module=image&method=getfileinfo&folder=&rel_filename=broken.png");
+			string answer = site.Post("", "id", custom, "module", "echo", "method", "run");
 
 			Assert.StartsWith("{'error': {", answer);
-			Assert.Contains("FormatException", answer);
+			Assert.Contains("NullReferenceException", answer);
 			Assert.DoesNotContain("\n", answer);
 			Assert.Contains("\\n", answer);
 		}
@@ -210,6 +214,7 @@ namespace AlbeLio.WebControls.Tests
 			string custom = site.EditorId(site.Get("extra.aspx"), "custom");
 
 			Assert.Equal("'echo:hi'", site.Post("", "id", custom, "module", "echo", "method", "run", "text", "hi"));
+			Assert.Contains("<textarea>echo:a&amp;amp;b</textarea>", site.Post("", "id", custom, "module", "echo", "method", "run", "text", "a&amp;b", "RawRequest", "1"));
 		}
 
 		[Fact]

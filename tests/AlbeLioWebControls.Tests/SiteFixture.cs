@@ -31,7 +31,7 @@ namespace AlbeLio.WebControls.Modules
 	{
 		public object run()
 		{
-			return ""echo:"" + context.Request.Form[""text""];
+			return ""echo:"" + context.Request.Form[""text""].Trim();
 		}
 	}
 }";

@@ -43,9 +43,9 @@ namespace AlbeLio.WebControls.Editor
 					break;
 				}
 
-				// Controls of other types, and listed types whose ID is empty, are left out of the
-				// list.
-				if (ctrlId != "") {
+				// Controls of other types, and listed types whose ID is empty or not set, are left
+				// out of the list.
+				if (!String.IsNullOrEmpty(ctrlId)) {
 					values.Add(ctrlId.ToString());
 				}
 			}
@@ -120,10 +120,9 @@ namespace AlbeLio.WebControls.Editor
 				string array = "";
 				for(int i=0; i<values.Length; i++)
 				{
-					// The separator goes only between items, so {"a","b","c"} gives "a,b,c". An
-					// empty first item leaves the string empty, so {"","x"} gives "x" and the
-					// position is lost.
-					array += (array == "" ? "" : ",") + values[i];
+					// The separator goes only between items, so {"a","b","c"} gives "a,b,c" and
+					// {"","x"} gives ",x".
+					array += (i == 0 ? "" : ",") + values[i];
 				}
 				return array;
 			}

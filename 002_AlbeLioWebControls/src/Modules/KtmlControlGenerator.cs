@@ -266,8 +266,8 @@ namespace AlbeLio.WebControls.Modules
 			DateTime fileLastModified = System.IO.File.GetLastWriteTime(folder + filename);
 			int[] imageSize = new int[2];
 			if (System.IO.File.Exists(thumbnailDir + metadataFilename)) {
-				// -1 marks the dimensions as unknown until the cache is parsed; if parsing fails
-				// they stay -1 and lead to the error below.
+				// -1 marks the dimensions as unknown until the cache is parsed; a cache that fails
+				// to parse keeps the current time as its date, so it is rebuilt below.
 				imageSize[0] = -1;
 				imageSize[1] = -1;
 				DateTime dateLastModif = DateTime.Now;
@@ -283,9 +283,12 @@ namespace AlbeLio.WebControls.Modules
 					// 'x'; any other count leaves the size unknown.
 					string[] lines = textContent.Split('x');
 					if (lines.Length == 3) {
-						imageSize[0] = Convert.ToInt32(lines[0]);
-						imageSize[1] = Convert.ToInt32(lines[1]);
-						dateLastModif = Convert.ToDateTime(lines[2]);
+						try {
+							imageSize[0] = Convert.ToInt32(lines[0]);
+							imageSize[1] = Convert.ToInt32(lines[1]);
+							dateLastModif = Convert.ToDateTime(lines[2]);
+						} catch (Exception) {
+						}
 					}
 				}
 

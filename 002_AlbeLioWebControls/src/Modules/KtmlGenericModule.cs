@@ -89,8 +89,8 @@ namespace AlbeLio.WebControls.Modules
 			{
 				return false;
 			}
-			// Accepts "true" in any case but only lower-case "false".
-			if (argumentValueToTest.ToLower()!= "true" && argumentValueToTest != "false")
+			// Accepts "true" and "false" in any case.
+			if (argumentValueToTest.ToLower()!= "true" && argumentValueToTest.ToLower() != "false")
 			{
 				KtmlError e = new KtmlError ("KTML_ARGUMENT_INVALID", new string[]{ModuleID, argumentName});
 				SetError(e);
