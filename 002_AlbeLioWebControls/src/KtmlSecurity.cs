@@ -403,16 +403,16 @@ namespace AlbeLio.WebControls
 			{
 				dbFolder = context.Request.QueryString["folder"].Trim();
 			}
-			// A folder argument requires a module that sets a submode, whose settings hold the
-			// upload folder.
-			if (dbFolder != null && submode == "")
-			{
-				KtmlError e =  new KtmlError("KTML_SECURITY_FAILED", new string[]{"submode"});
-				SetError (e);
-				return e;
-			}
 			if (dbFolder != null)
 			{
+				// A folder argument requires a module that sets a submode, whose settings hold the
+				// upload folder.
+				if (submode == "")
+				{
+					KtmlError e =  new KtmlError("KTML_SECURITY_FAILED", new string[]{"submode"});
+					SetError (e);
+					return e;
+				}
 				Hashtable media = (Hashtable) properties[submode];
 				string uploadPath = (string) media["UploadFolder"];
 				// The depth check below limits the browsed folder to one level under the upload
