@@ -29,7 +29,7 @@ namespace AlbeLio.WebControls
 		/// </summary>
 		public KtmlError SetGlobalKtmlForId(string id)
 		{
-			KtmlError config = null;
+			KtmlError error = null;
 			Hashtable allProps = (Hashtable)context.Session["ktml4"];
 
 			if (id != null && allProps != null && allProps.ContainsKey(id))
@@ -54,8 +54,8 @@ namespace AlbeLio.WebControls
 			
 				Hashtable moduleRights = new Hashtable();
 
-				// The right lists are rebuilt on every call because line 84 inserts into them, and
-				// shared lists would keep growing.
+				// The right lists are rebuilt on every call because the loop below inserts into them,
+				// and shared lists would keep growing.
 				Hashtable forModule = new Hashtable();
 				forModule.Add("folder", new ArrayList(new string[]{"delete", "create", "read"}));
 				forModule.Add("file", new ArrayList(new string[]{"upload", "delete"}));
@@ -119,12 +119,12 @@ namespace AlbeLio.WebControls
 									{
 										// Split entries are trimmed, so "a, b" yields "a" and "b".
 										string[] m = curMethods.Split(',');
-										ArrayList methoodz = new ArrayList();
+										ArrayList trimmedMethods = new ArrayList();
 										for(int k = 0; k < m.Length; k++)
 										{
-											methoodz.Add(m[k].Trim());
+											trimmedMethods.Add(m[k].Trim());
 										}
-										methods[name] = methoodz;
+										methods[name] = trimmedMethods;
 									}
 								}
 							}
@@ -139,10 +139,10 @@ namespace AlbeLio.WebControls
 			else
 			{
 				context.Items["ktml4_props"] = null;
-				config = new KtmlError ("NET_KTML_INVALID_SESSION", new string[]{});
+				error = new KtmlError ("NET_KTML_INVALID_SESSION", new string[]{});
 			}
 
-			return config;
+			return error;
 		}
 
 		private bool CheckFolderDepth(string folderName, string submode)
@@ -154,9 +154,9 @@ namespace AlbeLio.WebControls
 			string uploadPath = KtFunctions.NormalizeAbsolutePath((string) media["UploadFolder"]);
 			string relPath = folderName.Substring(uploadPath.Length);
 			string[] crtParts = relPath.Split('\\','/');
-			int rezCount = crtParts.Length - 1;
+			int depth = crtParts.Length - 1;
 
-			if (rezCount > 1)
+			if (depth > 1)
 			{
 				return false;
 			}
@@ -232,8 +232,8 @@ namespace AlbeLio.WebControls
 			ArrayList allExtensions = new ArrayList();
 			if (media.Contains("AllowedFileTypes"))
 			{
-				ArrayList allowdExtensions = (ArrayList) media["AllowedFileTypes"];
-				allExtensions.AddRange(allowdExtensions);
+				ArrayList allowedExtensions = (ArrayList) media["AllowedFileTypes"];
+				allExtensions.AddRange(allowedExtensions);
 			}
 
 			if (properties.ContainsKey("media"))
