@@ -264,10 +264,10 @@ namespace AlbeLio.WebControls
 					string[] dims_arr=dims.Split(new char[]{'x'});
 					if(dims_arr.Length==3 && dims_arr[0]!="-1" && dims_arr[1]!="-1")
 					{
-						FileInfo ifo = new FileInfo(folder+orig_filename);
+						FileInfo fileInfo = new FileInfo(folder+orig_filename);
 						// "size" is only present when the cached dimensions are well formed, even
 						// if the dates then differ.
-						result.Add("size", ifo.Length.ToString());
+						result.Add("size", fileInfo.Length.ToString());
 						
 						DateTime source_date;
 						if(!DateTime.TryParse(dims_arr[2], out source_date))
@@ -703,10 +703,10 @@ namespace AlbeLio.WebControls
 				}
 			}
 
-			string sResponce = ConfigurationSettings.AppSettings[key];
-			if(sResponce==null) return defaultValue;
-			if(sResponce=="") return defaultValue;
-			return sResponce;
+			string appSetting = ConfigurationSettings.AppSettings[key];
+			if(appSetting==null) return defaultValue;
+			if(appSetting=="") return defaultValue;
+			return appSetting;
 		}
 	
 		public static ArrayList GetConfigArray(HttpContext context, string configFile, string key)

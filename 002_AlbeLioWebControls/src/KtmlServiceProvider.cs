@@ -98,7 +98,7 @@ namespace AlbeLio.WebControls
 				}
 			}
 
-			string javascriptPhp = SerializeJs(content);
+			string javascript = SerializeJs(content);
 
 			string rawRequest = null;
 			if (context.Request.Form["RawRequest"] != null)
@@ -112,7 +112,7 @@ namespace AlbeLio.WebControls
 
 			if (rawRequest == null)
 			{
-				return javascriptPhp;
+				return javascript;
 			}
 			else
 			{
@@ -318,9 +318,7 @@ namespace AlbeLio.WebControls
 
 		private string SerializeJs(object ht)
 		{
-			string js = "";
-            js = KtmlFunctions.SerializeObjectToScript(ht);
-			return js;
+			return KtmlFunctions.SerializeObjectToScript(ht);
 		}
 		
 		private string EscapeValue(string val)

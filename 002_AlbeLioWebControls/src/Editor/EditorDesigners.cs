@@ -50,8 +50,8 @@ namespace AlbeLio.WebControls.Editor
 				}
 			}
 
-			StandardValuesCollection colors = new StandardValuesCollection(values);
-			return colors;  
+			StandardValuesCollection standardValues = new StandardValuesCollection(values);
+			return standardValues;  
 		}
 
 		public override bool CanConvertFrom(ITypeDescriptorContext context, Type sourceType)
