@@ -64,12 +64,12 @@ namespace AlbeLio.WebControls.Modules
 				return error;
 			}
 			
-            KtFolder KtFolder = new KtFolder();
-			KtFolder.Delete(folderToDelete);
+            KtFolder ktFolder = new KtFolder();
+			ktFolder.Delete(folderToDelete);
 			
-            if (KtFolder.HasError())
+            if (ktFolder.HasError())
 			{
-				string[] err	= KtFolder.GetError();
+				string[] err	= ktFolder.GetError();
 				KtmlError error = new KtmlError("KTML_FOLDER_ERROR", new string[] {err[1]});
                 SetError(error);
 				return error;
@@ -111,12 +111,12 @@ namespace AlbeLio.WebControls.Modules
 				return error;
 			}
 			
-            KtFolder KtFolder = new KtFolder();
-			KtFolder.Create(folderToCreate);
+            KtFolder ktFolder = new KtFolder();
+			ktFolder.Create(folderToCreate);
 			
-            if (KtFolder.HasError())
+            if (ktFolder.HasError())
 			{
-				string[] err = KtFolder.GetError();
+				string[] err = ktFolder.GetError();
 				KtmlError error = new KtmlError("KTML_FOLDER_ERROR", new string[] {err[1]});
                 this.SetError(error);
 				return error;
@@ -163,14 +163,14 @@ namespace AlbeLio.WebControls.Modules
                 return error;
 			}
 			
-            KtFolder KtFolder	= new KtFolder();
+            KtFolder ktFolder	= new KtFolder();
 			// The folder is read before filter and encoding are checked, so a bad filter still
 			// costs one directory read.
-			Hashtable folder	= KtFolder.Read(workingFolder, true);
+			Hashtable folder	= ktFolder.Read(workingFolder, true);
 			
-            if (KtFolder.HasError())
+            if (ktFolder.HasError())
 			{
-				string[] err = KtFolder.GetError();
+				string[] err = ktFolder.GetError();
 				KtmlError error = new KtmlError("KTML_FOLDER_READ_ERROR", new string[] {err[1]});
                 this.SetError(error);
 				return error;
