@@ -612,6 +612,8 @@ namespace AlbeLio.WebControls
 			return KtFunctions.AddSuffixToPath(current, "/") + result;
 		}
 
+		#endregion
+
 		#region internal methods
 		private static Hashtable GetConfigFromFile(HttpContext context, string configFile)
 		{
@@ -765,4 +767,3 @@ namespace AlbeLio.WebControls
 		#endregion
 	}
 }
-		#endregion
