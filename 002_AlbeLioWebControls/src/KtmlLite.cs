@@ -542,8 +542,7 @@ namespace AlbeLio.WebControls
 
     private string RenderKTML4Display()
     {
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       str += "ktml_" + this.ClientIDToBindTo + " = new ktml('" + this.ClientIDToBindTo + "');\n";
       str += "// -->\n";
@@ -559,8 +558,7 @@ namespace AlbeLio.WebControls
       ktmlInitObj.Add("path", KtFunctions.AddSuffixToPath(KtmlFunctions.GetClientUrl(this.Context, this.IncludesUrl),"/") + "includes/ktm/");
       ktmlInitObj.Add("server", "aspx");
 
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       str += "\tktml_init_object = " + KtmlFunctions.SerializeObjectToScript(ktmlInitObj, "", " ", "") + ";\n";
       str += "// -->\n";
@@ -662,8 +660,7 @@ namespace AlbeLio.WebControls
       }
       ktmlConfigObj.Add("buttons", jsToolbars);
 
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       str += "\t" + this.ClientIDToBindTo + "_config = " + KtmlFunctions.SerializeObjectToScript(ktmlConfigObj, "", " ", "") + ";\n";
       str += "// -->\n";
@@ -673,8 +670,7 @@ namespace AlbeLio.WebControls
 
     private string RenderKTML4VersionCheck()
     {
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       // Compares the server's inner version with the one loaded on the client; a mismatch means
       // stale cached scripts.
@@ -688,8 +684,7 @@ namespace AlbeLio.WebControls
     {
 
       string ktmlConfigObjName = this.ClientIDToBindTo + "_config";
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       foreach (string name in this.ktmlClassInstance.ExportToJs.Keys)
       {
@@ -713,8 +708,7 @@ namespace AlbeLio.WebControls
 
     private string RenderKTML4ID()
     {
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       // This session hash lets client requests find this editor's server-side module settings.
       str += "\tvar " + this.ClientIDToBindTo + "_id = '" + KtFunctions.EscapeJs(this.ktmlClassInstance.UniqueHashID) + "';\n";
@@ -725,8 +719,7 @@ namespace AlbeLio.WebControls
 
     private string RenderKTML4Globals()
     {
-      string str = "";
-      str = "\n<script type=\"text/javascript\">\n";
+      string str = "\n<script type=\"text/javascript\">\n";
       str += "<!--\n";
       str += "\tvar $KTML4_GLOBALS = {};\n";
       ArrayList config = KtmlFunctions.GetConfigArray(this.Context, this.ConfigFile, "KTML4_GLOBALS");
