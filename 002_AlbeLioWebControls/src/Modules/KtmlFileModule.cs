@@ -145,15 +145,15 @@ namespace AlbeLio.WebControls.Modules
             }
             
             
-            string[] dummyArray = new string[allowedExtList.Count];
-            allowedExtList.CopyTo(dummyArray, 0);
+            string[] allowedExtensions = new string[allowedExtList.Count];
+            allowedExtList.CopyTo(allowedExtensions, 0);
             
     		KtFileUpload upload = new KtFileUpload();
             upload.SetContext(ref context);
     		upload.SetFileInfo(paramName);
     		upload.SetFolder(targetFolder);
     		upload.SetRequired(true);
-    		upload.SetAllowedExtensions(dummyArray);
+    		upload.SetAllowedExtensions(allowedExtensions);
     		// With auto-rename the stored name can differ from uploadName; the returned result is
     		// the name actually written.
     		upload.SetAutoRename(true);
@@ -163,8 +163,8 @@ namespace AlbeLio.WebControls.Modules
     		
             if (upload.HasError())
     		{
-    			dummyArray = upload.GetError();
-    			KtmlError error = new KtmlError("KTML_FILEUPLOAD_ERROR", new string[] {uploadName, dummyArray[1]});
+    			string[] err = upload.GetError();
+    			KtmlError error = new KtmlError("KTML_FILEUPLOAD_ERROR", new string[] {uploadName, err[1]});
     		    this.SetError(error);
     			return error;
     		}
