@@ -6,14 +6,14 @@ Imports System.drawing.drawing2d
 Namespace [Lib]
 	Friend Class KtImageUtil
 
-		Private Shared JPG_IMAGE_QUALITY__FOR_SAVE As Integer = 80
-		Private Shared JPG_THUMBNAIL_QUALITY__FOR_SAVE As Integer = 75
+		Private Shared JPG_IMAGE_QUALITY_FOR_SAVE As Integer = 80
+		Private Shared JPG_THUMBNAIL_QUALITY_FOR_SAVE As Integer = 75
 
 		''' <summary>
 		''' Every failure surfaces as a plain Exception whose message is the code. Because this
 		''' always throws, callers use src after the catch without a null check.
 		''' </summary>
-		Private Shared Sub t(ByVal msg As String)
+		Private Shared Sub ThrowError(ByVal msg As String)
 			throw New Exception(msg)
 		End Sub
 
@@ -25,7 +25,7 @@ Namespace [Lib]
 			Try
 				src = System.Drawing.Image.FromFile(source, True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim sz() As Integer = New Integer() {src.Width, src.Height}
 			src.Dispose()
@@ -38,7 +38,7 @@ Namespace [Lib]
 			Try
 				src = System.Drawing.Image.FromFile(source, True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim oldWidth As Integer = src.Width
 			Dim oldHeight As Integer = src.Height
@@ -54,7 +54,7 @@ Namespace [Lib]
 					Try
 						File.Copy(source, destination, True)
 					Catch ex As Exception
-						t("ErrorSavingImage")
+						ThrowError("ErrorSavingImage")
 					End Try
 				End If
 				Return
@@ -73,23 +73,23 @@ Namespace [Lib]
 					' Dividing by the larger ratio fits the result inside the box: 800x600 into
 					' 200x200 gives ratios 4 and 3, so the result is 200x150.
 					If ratioX < ratioY Then
-						resWidth = CType(CType(oldWidth, Double) / ratioY, Integer)
+						resWidth = CType(oldWidth / ratioY, Integer)
 						resHeight = newHeight
 					Else
 						resWidth = newWidth
-						resHeight = CType(CType(oldHeight, Double) / ratioX, Integer)
+						resHeight = CType(oldHeight / ratioX, Integer)
 					End If
 				ElseIf Not newWidth = 0 Then
 					Dim ratio As Double
 					' 800x600 with width 200 gives ratio 4 and height 150.
 					ratio = oldWidth / newWidth
 					resWidth = newWidth
-					resHeight = CType(CType(oldHeight, Double) / ratio, Integer)
+					resHeight = CType(oldHeight / ratio, Integer)
 				ElseIf Not newHeight = 0 Then
 					Dim ratio As Double
 					ratio = oldHeight / newHeight
 					resHeight = newHeight
-					resWidth = CType(CType(oldWidth, Double) / ratio, Integer)
+					resWidth = CType(oldWidth / ratio, Integer)
 				Else
 					resWidth = oldWidth
 					resHeight = oldHeight
@@ -124,14 +124,14 @@ Namespace [Lib]
 					Dim ps As New EncoderParameters(1)
 					' JPEGs are saved at quality 80; other formats are saved in their source
 					' format without parameters.
-					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY__FOR_SAVE)
+					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY_FOR_SAVE)
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					resized.Save(destination, encoder, ps)
 				Else
 					resized.Save(destination, fmt)
 				End If
 			Catch ex As Exception
-				t("ErrorSavingImage")
+				ThrowError("ErrorSavingImage")
 			Finally
 				resized.Dispose()
 			End Try
@@ -144,7 +144,7 @@ Namespace [Lib]
 			Try
 				src = System.Drawing.Image.FromFile(source, True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim oldWidth As Integer = src.Width
 			Dim oldHeight As Integer = src.Height
@@ -155,7 +155,7 @@ Namespace [Lib]
 					Try
 						File.Copy(source, destination, True)
 					Catch ex As Exception
-						t("ErrorSavingImage")
+						ThrowError("ErrorSavingImage")
 					End Try
 				End If
 				Return
@@ -172,22 +172,22 @@ Namespace [Lib]
 					ratioX = oldWidth / newWidth
 					ratioY = oldHeight / newHeight
 					If ratioX < ratioY Then
-						resWidth = CType(CType(oldWidth, Double) / ratioY, Integer)
+						resWidth = CType(oldWidth / ratioY, Integer)
 						resHeight = newHeight
 					Else
 						resWidth = newWidth
-						resHeight = CType(CType(oldHeight, Double) / ratioX, Integer)
+						resHeight = CType(oldHeight / ratioX, Integer)
 					End If
 				ElseIf Not newWidth = 0 Then
 					Dim ratio As Double
 					ratio = oldWidth / newWidth
 					resWidth = newWidth
-					resHeight = CType(CType(oldHeight, Double) / ratio, Integer)
+					resHeight = CType(oldHeight / ratio, Integer)
 				ElseIf Not newHeight = 0 Then
 					Dim ratio As Double
 					ratio = oldHeight / newHeight
 					resHeight = newHeight
-					resWidth = CType(CType(oldWidth, Double) / ratio, Integer)
+					resWidth = CType(oldWidth / ratio, Integer)
 				Else
 					resWidth = oldWidth
 					resHeight = oldHeight
@@ -222,14 +222,14 @@ Namespace [Lib]
 			Try
 				If fmt.Equals(ImageFormat.Jpeg) Then
 					Dim ps As New EncoderParameters(1)
-					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_THUMBNAIL_QUALITY__FOR_SAVE)
+					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_THUMBNAIL_QUALITY_FOR_SAVE)
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					resized.Save(destination, encoder, ps)
 				Else
 					resized.Save(destination, fmt)
 				End If
 			Catch ex As Exception
-				t("ErrorSavingImage")
+				ThrowError("ErrorSavingImage")
 			Finally
 				resized.Dispose()
 			End Try
@@ -240,7 +240,7 @@ Namespace [Lib]
 			Try
 				src = System.Drawing.Image.FromFile(source, True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim fmt As ImageFormat = src.RawFormat
 			' Copying into a Bitmap lets the source be disposed and its file released before
@@ -263,14 +263,14 @@ Namespace [Lib]
 			Try
 				If fmt.Equals(ImageFormat.Jpeg) Then
 					Dim ps As New EncoderParameters(1)
-					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY__FOR_SAVE)
+					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY_FOR_SAVE)
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					target.Save(destination, encoder, ps)
 				Else
 					target.Save(destination, fmt)
 				End If
 			Catch ex As Exception
-				t("ErrorSavingImage")
+				ThrowError("ErrorSavingImage")
 			Finally
 				target.Dispose()
 			End Try
@@ -282,7 +282,7 @@ Namespace [Lib]
 			Try
 				src = System.Drawing.Image.FromFile(source, True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim fmt As ImageFormat = src.RawFormat
 			' Non-JPEG files are left untouched, and nothing is written to destination.
@@ -297,7 +297,7 @@ Namespace [Lib]
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					target.Save(destination, encoder, ps)
 				Catch ex As Exception
-					t("ErrorSavingImage")
+					ThrowError("ErrorSavingImage")
 				Finally
 					target.Dispose()
 				End Try
@@ -314,7 +314,7 @@ Namespace [Lib]
 				' source path.
 				src = System.Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(source)), True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim fmt As ImageFormat = src.RawFormat
 			' Any other degree leaves the pixels unchanged, but the file is still saved again, and
@@ -330,11 +330,11 @@ Namespace [Lib]
 			If fmt.Equals(ImageFormat.Jpeg) Then
 				Try
 					Dim ps As New EncoderParameters(1)
-					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY__FOR_SAVE)
+					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY_FOR_SAVE)
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					src.Save(destination, encoder, ps)
 				Catch ex As Exception
-					t("ErrorSavingImage")
+					ThrowError("ErrorSavingImage")
 				Finally
 					src.Dispose()
 				End Try
@@ -342,7 +342,7 @@ Namespace [Lib]
 				Try
 					src.Save(destination)
 				Catch ex As Exception
-					t("ErrorSavingImage")
+					ThrowError("ErrorSavingImage")
 				Finally
 					src.Dispose()
 				End Try
@@ -356,7 +356,7 @@ Namespace [Lib]
 				' source path.
 				src = System.Drawing.Image.FromStream(New MemoryStream(File.ReadAllBytes(source)), True)
 			Catch ex As Exception
-				t("ErrorLoadingImage")
+				ThrowError("ErrorLoadingImage")
 			End Try
 			Dim fmt As ImageFormat = src.RawFormat
 			' The comparison ignores case. Any other value, including an empty one, flips
@@ -370,11 +370,11 @@ Namespace [Lib]
 			If fmt.Equals(ImageFormat.Jpeg) Then
 				Try
 					Dim ps As New EncoderParameters(1)
-					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY__FOR_SAVE)
+					ps.Param(0) = New EncoderParameter(System.Drawing.Imaging.Encoder.Quality, JPG_IMAGE_QUALITY_FOR_SAVE)
 					Dim encoder As ImageCodecInfo = GetEncoderInfo("image/jpeg")
 					src.Save(destination, encoder, ps)
 				Catch ex As Exception
-					t("ErrorSavingImage")
+					ThrowError("ErrorSavingImage")
 				Finally
 					src.Dispose()
 				End Try
@@ -382,7 +382,7 @@ Namespace [Lib]
 				Try
 					src.Save(destination)
 				Catch ex As Exception
-					t("ErrorSavingImage")
+					ThrowError("ErrorSavingImage")
 				Finally
 					src.Dispose()
 				End Try
