@@ -32,7 +32,7 @@ Namespace [Lib]
 			Dim errMsg As String = ""
 			Dim errd As String = ""
 			Dim i As Integer
-			Dim noError As Boolean = True
+			Dim noneExited As Boolean = True
 			For i = 0 To commands.Length - 1
 				Dim startInfo As New ProcessStartInfo
 				startInfo.FileName = commands(i).Trim()
@@ -73,19 +73,19 @@ Namespace [Lib]
 						' Marks that a command ran until it exited. With errd still empty, this
 						' stops the no-command error, so empty output on both streams returns ""
 						' with no error set.
-						noError = False
-						Dim returnCode As String = outRead.Result
-						If returnCode <> "" Then
+						noneExited = False
+						Dim output As String = outRead.Result
+						If output <> "" Then
 							executedCommand = commands(i).Trim()
 							objProcess.Close()
-							Return returnCode
+							Return output
 						Else
-							Dim errorCode As String = errRead.Result
-							If errorCode <> "" Then
+							Dim errorOutput As String = errRead.Result
+							If errorOutput <> "" Then
 								errd = KtResources.GetResource("ASP_SHELL_EXEC_ERROR", "Shell")
 								Dim errArgs(1) As String
 								errArgs(0) = errCommand
-								errArgs(1) = errorCode
+								errArgs(1) = errorOutput
 								errMsg &= KtResources.GetResource("ASP_SHELL_EXEC_ERROR_D", "Shell", errArgs)
 							End If
 						End If
@@ -99,7 +99,7 @@ Namespace [Lib]
 			If errd = "" Then
 				' Reached only when no command could be started; the collected start errors become
 				' its argument.
-				If noError Then
+				If noneExited Then
 					errd = KtResources.GetResource("ASP_SHELL_NOCMD_EXEC_OK", "Shell")
 					Dim errArgs(0) As String
 					errArgs(0) = errMsg
