@@ -125,7 +125,7 @@ Namespace [Lib]
             End If
 
             Try
-                Dim di As DirectoryInfo = Directory.CreateDirectory(path)
+                Directory.CreateDirectory(path)
             Catch e As Exception
                 SetError("ASP_FOLDER_CREATE_ERR", Nothing, New String() {path, e.Message})
             End Try
