@@ -524,9 +524,7 @@ namespace AlbeLio.WebControls
 				string uploadPath = (string) media["UploadFolder"];
 				// The folder read above, from the form or the query string; without one the names
 				// are checked under the upload root.
-				string folder = dbFolder;
-
-				folder = KtFunctions.NormalizeAbsolutePath(uploadPath + folder);
+				string folder = KtFunctions.NormalizeAbsolutePath(uploadPath + dbFolder);
 			
 				string newFiles = context.Request.Form["rel_filename"].Trim();
 				
